@@ -72,7 +72,7 @@ namespace CSConsoleSample
                     if (String.Compare(longname, file_to_extract, true) == 0)
                     {
                         Console.Write("--> extracting :         ");
-                        StringBuilder name = new StringBuilder(16);
+                        StringBuilder name = new StringBuilder(260);
                         Wimadll.WimCB adlgProc = new Wimadll.WimCB(WimExtractCB);
                         Wimadll.ExtractFileCB(hima, adlgProc, IntPtr.Zero, dirInfo.uiPosInDir, path_to_extract, name);
                         Console.Write(" File created : ");  
