@@ -710,3 +710,294 @@ BOOL GetLabel(void *p, char *buf)
         buf[n - 1] = 0;
     return 1;
 }
+
+/* ---------- images in memory ---------- */
+
+void *CreateMemFatHima(void) { return calloc(1, sizeof(IMA)); }
+
+/* Takes an image into a memory handle; FALSE unless a FAT boot sector is found. */
+static BOOL takemem(IMA *h, uint8_t *m, size_t size)
+{
+    free(h->mem);
+    free(h->snap);
+    h->snap = NULL;
+    h->nsnap = 0;
+    h->mem = m;
+    h->memsize = size;
+    h->fat = NULL;
+    h->mounted = 0;
+    return m && mountfat(h);
+}
+
+/* sectors, sectors a cluster, root entries, media, FAT sectors, sectors a track, heads */
+static const uint16_t geometry[11][7] = {
+    {320, 1, 64, 0xFE, 1, 8, 1},   {360, 1, 64, 0xFC, 2, 9, 1},    {640, 2, 112, 0xFF, 1, 8, 2},
+    {720, 2, 112, 0xFD, 2, 9, 2},  {1440, 2, 112, 0xF9, 3, 9, 2},  {2400, 1, 224, 0xF9, 7, 15, 2},
+    {2880, 1, 224, 0xF0, 9, 18, 2}, {5760, 2, 240, 0xF0, 9, 36, 2}, {3360, 4, 16, 0xF0, 3, 21, 2},
+    {3360, 2, 16, 0xF0, 5, 21, 2}, {3360, 1, 224, 0xF0, 10, 21, 2}};
+
+BOOL MakeEmptyImage(void *p, int type)
+{
+    IMA *h = p;
+    const uint16_t *g;
+    uint8_t *m;
+    if (!h || h->f || h->iso || type < 0 || type > 10)
+        return 0;
+    g = geometry[type];
+    m = calloc((size_t)g[0] * 512, 1);
+    memcpy(m, "\xEB\x3C\x90MSDOS5.0", 11);
+    put16(m + 11, 512);
+    m[13] = g[1];
+    put16(m + 14, 1);
+    m[16] = 2;
+    put16(m + 17, g[2]);
+    put16(m + 19, g[0]);
+    m[21] = g[3];
+    put16(m + 22, g[4]);
+    put16(m + 24, g[5]);
+    put16(m + 26, g[6]);
+    m[38] = 0x29;
+    put32(m + 39, (uint32_t)time(NULL));
+    memcpy(m + 43, "NO NAME    FAT12   ", 19);
+    m[510] = 0x55;
+    m[511] = 0xAA;
+    for (int i = 0; i < 2; i++) {
+        uint8_t *fat = m + (1 + i * g[4]) * 512;
+        fat[0] = g[3];
+        fat[1] = fat[2] = 0xFF;
+    }
+    return takemem(h, m, (size_t)g[0] * 512);
+}
+
+/* The first member of a zip file, stored or deflated. */
+static uint8_t *unzip(const uint8_t *z, size_t len, size_t *out)
+{
+    uint32_t method = le16(z + 8), csize = le32(z + 18), usize = le32(z + 22);
+    size_t at = 30 + le16(z + 26) + le16(z + 28);
+    uint8_t *u;
+    z_stream s;
+    if (at + csize > len || !(u = malloc(usize + 1)))
+        return NULL;
+    memset(&s, 0, sizeof s);
+    if (method == 0 && csize == usize)
+        memcpy(u, z + at, usize);
+    else if (method != 8 || inflateInit2(&s, -MAX_WBITS) != Z_OK)
+        return free(u), NULL;
+    else {
+        s.next_in = (uint8_t *)z + at;
+        s.avail_in = csize;
+        s.next_out = u;
+        s.avail_out = usize;
+        method = inflate(&s, Z_FINISH) == Z_STREAM_END && s.total_out == usize;
+        inflateEnd(&s);
+        if (!method)
+            return free(u), NULL;
+    }
+    *out = usize;
+    return u;
+}
+
+BOOL ReadImaFile(void *p, void *hWnd, const char *fn, BOOL *compr, uint32_t pos)
+{
+    IMA *h = p;
+    FILE *f;
+    uint8_t *d, *u;
+    long len;
+    size_t ulen = 0;
+    int zip;
+    if (!h || h->f || h->iso || !fn || !(f = fopen(fn, "rb")))
+        return 0;
+    fseek(f, 0, SEEK_END);
+    len = ftell(f) - (long)pos;
+    d = len > 0 ? malloc(len) : NULL;
+    if (d && (fseek(f, pos, SEEK_SET) || fread(d, 1, len, f) != (size_t)len))
+        free(d), d = NULL;
+    fclose(f);
+    zip = d && len >= 30 && !memcmp(d, "PK\3\4", 4);
+    if (compr)
+        *compr = zip;
+    if (zip) {
+        u = unzip(d, len, &ulen);
+        free(d);
+        return takemem(h, u, ulen);
+    }
+    return takemem(h, d, len);
+}
+
+BOOL WriteImaFile(void *p, void *hWnd, const char *fn, BOOL fTruncate, BOOL fCompr, int level, uint32_t pos, const char *nameInCompr)
+{
+    IMA *h = ok(p);
+    int fd;
+    BOOL r;
+    if (!h || !h->mem || fCompr || !fn || (fd = open(fn, O_WRONLY | O_CREAT | (fTruncate ? O_TRUNC : 0), 0644)) < 0)
+        return 0;
+    r = pwrite(fd, h->mem, h->memsize, pos) == (ssize_t)h->memsize;
+    return !close(fd) && r;
+}
+
+BOOL SetLabel(void *p, const char *label)
+{
+    IMA *h = ok(p);
+    uint8_t name[11], *b, *e;
+    uint32_t len, i, slot = UINT32_MAX;
+    if (!h || !label)
+        return 0;
+    if (h->iso) {
+        snprintf(h->label, sizeof h->label, "%s", label);
+        return 1;
+    }
+    if (!h->mem)
+        return 0;
+    memset(name, ' ', 11);
+    for (i = 0; i < 11 && label[i]; i++)
+        name[i] = label[i] >= 'a' && label[i] <= 'z' ? label[i] - 32 : label[i];
+    b = rawdir(h, &h->dir[0], &len);
+    for (i = 0; i + 32 <= len; i += 32) {
+        if (b[i] && b[i] != 0xE5 && (b[i + 11] & 0x3F) != 0x0F && b[i + 11] & 0x08) {
+            slot = i / 32;
+            break;
+        }
+        if ((!b[i] || b[i] == 0xE5) && slot == UINT32_MAX)
+            slot = i / 32;
+    }
+    free(b);
+    if (slot == UINT32_MAX || !slotoff(h, &h->dir[0], slot))
+        return 0;
+    e = h->mem + slotoff(h, &h->dir[0], slot);
+    memset(e, 0, 32);
+    memcpy(e, name, 11);
+    e[11] = 0x08;
+    memcpy(h->mem + (h->fattype == 32 ? 71 : 43), name, 11);
+    return 1;
+}
+
+/* Fills the 11 bytes of a short name when name is a valid upper-case 8.3 name. */
+static int valid83(const char *name, uint8_t *sn)
+{
+    const char *dot = strchr(name, '.');
+    size_t n = dot ? (size_t)(dot - name) : strlen(name), e = dot ? strlen(dot + 1) : 0;
+    if (!n || n > 8 || e > 3 || (dot && (!e || strchr(dot + 1, '.'))))
+        return 0;
+    for (const char *s = name; *s; s++)
+        if (s != dot && !((*s >= 'A' && *s <= 'Z') || (*s >= '0' && *s <= '9') || strchr("!#$%&'()-@^_`{}~", *s)))
+            return 0;
+    memset(sn, ' ', 11);
+    memcpy(sn, name, n);
+    memcpy(sn + 8, dot ? dot + 1 : "", e);
+    return 1;
+}
+
+/* NAME~k.EXT from a long name: the allowed characters, upper-cased. */
+static void shortname(const char *name, int k, uint8_t *sn)
+{
+    const char *dot = strrchr(name, '.');
+    char base[9], tail[12];
+    int n = 0, e = 0, t = sprintf(tail, "~%d", k);
+    memset(sn, ' ', 11);
+    for (const char *s = name; *s && (!dot || s < dot) && n < 8 - t; s++) {
+        char c = *s >= 'a' && *s <= 'z' ? *s - 32 : *s;
+        if ((c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || (c && strchr("!#$%&'()-@^_`{}~", c)))
+            base[n++] = c;
+    }
+    memcpy(sn, base, n);
+    memcpy(sn + n, tail, t);
+    for (const char *s = dot ? dot + 1 : ""; *s && e < 3; s++) {
+        char c = *s >= 'a' && *s <= 'z' ? *s - 32 : *s;
+        if ((c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || strchr("!#$%&'()-@^_`{}~", c))
+            sn[8 + e++] = c;
+    }
+}
+
+BOOL InjectFile(void *p, const char *fn, uint32_t *size, BOOL *tooBig, char *nameOut)
+{
+    IMA *h = ok(p);
+    const char *name;
+    uint8_t sn[11], *data = NULL, *e;
+    uint16_t u[260];
+    char cn[13];
+    DIRINFO *v = NULL;
+    uint32_t n = 0, i, cs, need, nfree = 0, *clus = NULL, len = 0, nu, nl, slot, run = 0;
+    time_t now = time(NULL);
+    struct tm *tm = localtime(&now);
+    FILE *f;
+    BOOL r = 0;
+    if (tooBig)
+        *tooBig = 0;
+    if (!h || !h->mem || !fn || !(f = fopen(fn, "rb")))
+        return 0;
+    name = strrchr(fn, '/') ? strrchr(fn, '/') + 1 : fn;
+    fseek(f, 0, SEEK_END);
+    len = ftell(f);
+    data = malloc(len + 1);
+    fseek(f, 0, SEEK_SET);
+    if (fread(data, 1, len, f) != len || !*name)
+        goto done;
+    if (size)
+        *size = len;
+    n = list(h, &v);
+    for (i = 0; i < n; i++)
+        if (!strcasecmp(v[i].longname, name) || !strcasecmp(v[i].szCompactName, name))
+            goto done;
+    nu = toutf16(u, 255, name);
+    nl = valid83(name, sn) ? 0 : (nu + 12) / 13;
+    for (int k = 1; nl && k < 1000000; k++) {
+        shortname(name, k, sn);
+        compact(cn, (char *)sn, (char *)sn + 8);
+        for (i = 0; i < n && strcasecmp(v[i].szCompactName, cn); i++)
+            ;
+        if (i == n)
+            break;
+    }
+    /* room: nl + 1 free slots in a row, and the clusters */
+    for (slot = 0; run < nl + 1 && slotoff(h, &h->dir[h->depth], slot); slot++) {
+        e = h->mem + slotoff(h, &h->dir[h->depth], slot);
+        run = !e[0] || e[0] == 0xE5 ? run + 1 : 0;
+    }
+    cs = h->bps * h->spc;
+    need = (len + cs - 1) / cs;
+    clus = malloc((need + 1) * sizeof *clus);
+    for (i = 2; i < h->nclus + 2 && nfree < need; i++)
+        if (!fatget(h, i))
+            clus[nfree++] = i;
+    if (run < nl + 1 || nfree < need) {
+        if (tooBig)
+            *tooBig = 1;
+        goto done;
+    }
+    for (i = 0; i < need; i++) {
+        memcpy(h->mem + clusoff(h, clus[i]), data + i * cs, len - i * cs < cs ? len - i * cs : cs);
+        fatset(h, clus[i], i + 1 < need ? clus[i + 1] : 0x0FFFFFFF);
+    }
+    slot -= nl + 1;
+    for (i = nl; i > 0; i--) {
+        e = h->mem + slotoff(h, &h->dir[h->depth], slot++);
+        memset(e, 0, 32);
+        e[0] = i | (i == nl ? 0x40 : 0);
+        e[11] = 0x0F;
+        e[13] = lfnsum(sn);
+        for (int k = 0; k < 13; k++) {
+            uint32_t at = (i - 1) * 13 + k;
+            put16(e + lfnat[k], at < nu ? u[at] : at == nu ? 0 : 0xFFFF);
+        }
+    }
+    e = h->mem + slotoff(h, &h->dir[h->depth], slot);
+    memset(e, 0, 32);
+    memcpy(e, sn, 11);
+    e[11] = 0x20;
+    put16(e + 22, tm->tm_hour << 11 | tm->tm_min << 5 | tm->tm_sec / 2);
+    put16(e + 24, (tm->tm_year - 80) << 9 | (tm->tm_mon + 1) << 5 | tm->tm_mday);
+    memcpy(e + 14, e + 22, 4);
+    put16(e + 18, le16(e + 24));
+    put16(e + 20, need ? clus[0] >> 16 : 0);
+    put16(e + 26, need ? clus[0] : 0);
+    put32(e + 28, len);
+    if (nameOut)
+        compact(nameOut, (char *)sn, (char *)sn + 8);
+    r = 1;
+done:
+    fclose(f);
+    free(data);
+    free(clus);
+    free(v);
+    return r;
+}

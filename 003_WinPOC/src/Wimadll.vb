@@ -84,7 +84,7 @@ Module Wimadll
 	' New Format for Out string or BuiltIn Pattern
 	Public Declare Function CreateMemFatHima Lib "wimadll.dll" () As IntPtr
 	Public Declare Function CreateMemHfsHima Lib "wimadll.dll" () As IntPtr
-	Public Declare Function CreateCDIsoIma Lib "wimadll.dll" (ByRef lpFn As String) As IntPtr
+	Public Declare Function CreateCDIsoIma Lib "wimadll.dll" (ByVal lpFn As String) As IntPtr
 	
 	' CallBack USERDEF
 	' if function returns < 0 then operation will terminate for some options; see help
@@ -126,16 +126,16 @@ Module Wimadll
 	
     Public Declare Function OpenFatLargeFileCB Lib "wimadll.dll" (ByVal hWnd As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByRef lpFn As String, ByVal dwPosInFile As Integer, ByVal dwPosInFileHigh As Integer, ByVal fReadOnlyAsked As Boolean) As IntPtr
 	
-    Public Declare Function OpenLargeImageFile Lib "wimadll.dll" (ByVal hWnd As IntPtr, ByRef lpFn As String, ByVal dwPosInFile As Integer, ByVal dwPosInFileHigh As Integer, ByVal fReadOnlyAsked As Boolean) As IntPtr
+    Public Declare Function OpenLargeImageFile Lib "wimadll.dll" (ByVal hWnd As IntPtr, ByVal lpFn As String, ByVal dwPosInFile As Integer, ByVal dwPosInFileHigh As Integer, ByVal fReadOnlyAsked As Boolean) As IntPtr
 	
 	Public Declare Sub DeleteIma Lib "wimadll.dll" (ByVal Ima As IntPtr)
 	
-    Public Declare Function ReadImaFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByRef lpFn As String, ByRef lpfCompr As Boolean, ByVal dwPosFileBegin As Integer) As Boolean
+    Public Declare Function ReadImaFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByVal lpFn As String, ByRef lpfCompr As Boolean, ByVal dwPosFileBegin As Integer) As Boolean
     Public Declare Function ReadImaFileEx Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByRef lpFn As String, ByRef lpfCompr As Boolean, ByVal dwPosFileBegin As Integer, ByRef lpszPassword As String) As Boolean
 	
     Public Declare Function ReadImaFileExCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByRef lpFn As String, ByRef lpfCompr As Boolean, ByVal dwPosFileBegin As Integer, ByRef lpszPassword As String) As Boolean
 	
-    Public Declare Function WriteImaFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByRef lpFn As String, ByVal fTruncate As Boolean, ByVal fCompr As Boolean, ByVal iLevelCompress As Integer, ByVal dwPosBeginWrite As Integer, ByRef lpNameInCompr As String) As Boolean
+    Public Declare Function WriteImaFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByVal lpFn As String, ByVal fTruncate As Boolean, ByVal fCompr As Boolean, ByVal iLevelCompress As Integer, ByVal dwPosBeginWrite As Integer, ByVal lpNameInCompr As String) As Boolean
     Public Declare Function WriteImaFileEx Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByRef lpFn As String, ByVal fTruncate As Boolean, ByVal fCompr As Boolean, ByVal iLevelCompress As Integer, ByVal dwPosBeginWrite As Integer, ByRef lpNameInCompr As String, ByRef lpszPassword As String) As Boolean
 	
     Public Declare Function WriteImaFileExCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal hWnd As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByRef lpFn As String, ByVal fTruncate As Boolean, ByVal fCompr As Boolean, ByVal iLevelCompress As Integer, ByVal dwPosBeginWrite As Integer, ByRef lpNameInCompr As String, ByRef lpszPassword As String) As Boolean
@@ -160,7 +160,7 @@ Module Wimadll
     ''' </summary>
     Public Declare Function ChDir_Renamed Lib "wimadll.dll" Alias "ChDir" (ByVal Ima As IntPtr, ByVal bMode As Byte) As Boolean
     Public Declare Function ChDirPos Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal bMode As Byte, ByVal dwPosDir As Integer) As Boolean
-    Public Declare Function InjectFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpFn As String, ByRef lpdwSize As Integer, ByRef lpTooBig As Boolean, ByRef lpNameWhenInjected As String) As Boolean
+    Public Declare Function InjectFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal lpFn As String, ByRef lpdwSize As Integer, ByRef lpTooBig As Boolean, ByVal lpNameWhenInjected As String) As Boolean
 	
     Public Declare Function InjectFileCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByRef lpFn As String, ByRef lpdwSize As Integer, ByRef lpTooBig As Boolean, ByRef lpNameWhenInjected As String) As Boolean
 	
@@ -175,7 +175,7 @@ Module Wimadll
 	'int __stdcall InitWimaSdk( int hinstdll,LPSTR lpDeb, WORD wBase);
     Public Declare Function InitWimaSdk Lib "wimadll.dll" (ByVal hinstdll As Integer, ByRef lpDeb As String, ByVal wBase As Short) As Boolean
 	
-    Public Declare Function GetCurDir Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpBuf As String, ByVal uiMaxSize As Integer) As Boolean
+    Public Declare Function GetCurDir Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal lpBuf As String, ByVal uiMaxSize As Integer) As Boolean
     Public Declare Function GetNbEntryCurDir Lib "wimadll.dll" (ByVal Ima As IntPtr) As Integer
     Public Declare Function GetDirInfo Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef di As DIRINFO, ByVal bSort As Byte) As Boolean
     Public Declare Function Sort Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef di As DIRINFO, ByVal bSort As Byte) As Boolean
@@ -184,13 +184,13 @@ Module Wimadll
     Public Declare Function GetBufferDirInfoItem Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef diItem As DIRINFO, ByVal dwItemPos As Integer) As Boolean
     Public Declare Function ReSortBufferDirInfo Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal bSort As Byte) As Boolean
     Public Declare Function GetLabel Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpDir As String) As Boolean
-    Public Declare Function SetLabel Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpDir As String) As Boolean
-    Public Declare Function ExtractFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer, ByRef lpPath As String, ByRef lpFullName As String) As Boolean
+    Public Declare Function SetLabel Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal lpDir As String) As Boolean
+    Public Declare Function ExtractFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer, ByVal lpPath As String, ByVal lpFullName As String) As Boolean
 	
-    Public Declare Function ExtractFileCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByVal uiPosDir As Integer, ByRef lpPath As String, ByRef lpFullName As String) As Boolean
+    Public Declare Function ExtractFileCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByVal uiPosDir As Integer, ByVal lpPath As String, ByVal lpFullName As String) As Boolean
 	
     ' Use to extract file in virtual mode with pFileIoCallBack function in lpParamUsrExtractOut parameter
-    Public Declare Function ExtractFileVirtual Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pFileIoCallBack As WimWrCB, ByVal dwMaxVirtualBufSize As Integer, ByVal lpParamUsrExtractOut As IntPtr, ByVal uiPosDir As Integer, ByRef lpPath As String, ByRef lpFullName As String) As Boolean
+    Public Declare Function ExtractFileVirtual Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pFileIoCallBack As WimWrCB, ByVal dwMaxVirtualBufSize As Integer, ByVal lpParamUsrExtractOut As IntPtr, ByVal uiPosDir As Integer, ByVal lpPath As String, ByVal lpFullName As String) As Boolean
     Public Declare Function ExtractFileVirtualCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByVal pFileIoCallBack As WimWrCB, ByVal dwMaxVirtualBufSize As Integer, ByVal lpParamUsrExtractOut As IntPtr, ByVal uiPosDir As Integer, ByRef lpPath As String, ByRef lpFullName As String) As Boolean
     Public Declare Function CheckSpaceForFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal dwSize As Integer) As Boolean
     Public Declare Function IfInjectPossibleButNeedReplace Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpFn As String, ByRef lpdwSize As Integer, ByRef lpShortName As String, ByRef lpShortExt As String, ByRef lpNameWhenInjected As String) As Boolean
@@ -239,7 +239,7 @@ Module Wimadll
     Public Declare Function GetFreeSpaceInImage Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpdwLow As Integer, ByRef lpdwHigh As Integer) As Boolean
 	
 	'  size of image must be > 2^32
-    Public Declare Function MakePartitionList Lib "wimadll.dll" (ByRef lpFn As String, ByRef lpszPassword As String, ByRef dwNbPartFound As Integer, ByRef dwNbFat32Found As Integer, ByVal dwArraySize As Integer, ByRef PartList As PARTDESCArray) As Integer
+    Public Declare Function MakePartitionList Lib "wimadll.dll" (ByVal lpFn As String, ByVal lpszPassword As String, ByRef dwNbPartFound As Integer, ByRef dwNbFat32Found As Integer, ByVal dwArraySize As Integer, ByRef PartList As PARTDESCArray) As Integer
 	
     Public Declare Function CreatePhysicalDiskImage Lib "wimadll.dll" (ByVal hWnd As IntPtr, ByVal dwDisk As Integer, ByRef lpFn As String, ByVal PhysFormat As Integer) As Boolean
     Public Declare Function RestorePhysicalDiskImage Lib "wimadll.dll" (ByVal hWnd As IntPtr, ByVal dwDisk As Integer, ByRef lpFn As String) As Boolean
