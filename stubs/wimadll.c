@@ -686,6 +686,25 @@ void *OpenLargeImageFile(void *hWnd, const char *fn, uint32_t low, uint32_t high
     return NULL;
 }
 
+void *CreateCDIsoIma(const char *fn)
+{
+    IMA *h = calloc(1, sizeof *h);
+    uint8_t b[2048];
+    int n = 32;
+    h->iso = h->ro = 1;
+    if ((h->f = fopen(fn, "rb")) && rd(h, 16 * 2048, b, 2048) && b[0] == 1 && !memcmp(b + 1, "CD001", 5)) {
+        while (n && b[40 + n - 1] == ' ')
+            n--;
+        memcpy(h->label, b + 40, n);
+        h->dir[0].start = le32(b + 158);
+        h->dir[0].size = le32(b + 166);
+        h->mounted = 1;
+        return h;
+    }
+    DeleteIma(h);
+    return NULL;
+}
+
 BOOL GetLabel(void *p, char *buf)
 {
     IMA *h = ok(p);

@@ -396,7 +396,10 @@ namespace WinImage
 
 		#region Public Members
 		#region Enums
-
+		/// <summary>
+		/// How ExtractFiles treats files that already exist in the destination.
+		/// </summary>
+		public enum OverwriteType { YES, PROMPT, NO }
 		#endregion
 		#region Properties
 		/// <summary>

@@ -35,6 +35,10 @@ namespace WinImage
 		#endregion
 		#region Properties
 		/// <summary>
+		/// Stores the object's children; null once the object is a file.
+		/// </summary>
+		IsoObjectCollection iChildren;
+		/// <summary>
 		/// Provides access to this objects children.  If the object is a File this will return null.
 		/// </summary>
 		public IsoObjectCollection Children

@@ -127,6 +127,11 @@ Public Class FormTests
         Click("btnReadImage")
         Assert.Equal(expected, Info())
 
+        Run("genisoimage", "-quiet -o cd.iso src")
+        Choose("cd.iso")
+        Click("btnReadImage")
+        Assert.Equal(expected.Replace("1:Data", "1:DATA"), Info())
+
         ' A raw disk with an MBR: the first partition is empty, the second holds the volume.
         Using f = File.Create(Path.Combine(dir, "disk.vhd"))
             f.SetLength(8 << 20)
