@@ -31,7 +31,6 @@ namespace ProgressDialog
 			lblText.SetBounds(10, 10, 380, 45);
 			pbPrimary.SetBounds(10, 60, 380, 20);
 			pbSecondary.SetBounds(10, 85, 380, 20);
-			pbSecondary.Visible = false;
 			btnCancel.SetBounds(160, 115, 80, 25);
 			btnCancel.Text = "Cancel";
 			btnCancel.Click += delegate { bAborting = true; };
