@@ -182,7 +182,11 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Public Sub MissingOrUnreadableImageListsNothing()
+    Public Sub NoMissingOrUnreadableImageListsNothing()
+        ' The dialog closed with no file chosen leaves only Browse.
+        Choose("")
+        Assert.Equal("btnBrowse", Enabled())
+
         Choose("missing.vfd")
         Click("btnReadImage")
         Assert.Equal("Image file Contains :   0 files ", Info())
