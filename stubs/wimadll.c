@@ -58,7 +58,7 @@ typedef struct {
 } LEVEL;
 
 typedef struct {
-    int mounted, iso, ro;
+    int mounted, iso;
     uint8_t *mem;           /* the whole image, for images held in memory */
     size_t memsize;
     FILE *f;                /* else the file the volume is read from, at byte base */
@@ -678,7 +678,6 @@ int MakePartitionList(const char *fn, const char *password, uint32_t *found, uin
 void *OpenLargeImageFile(void *hWnd, const char *fn, uint32_t low, uint32_t high, BOOL readOnly)
 {
     IMA *h = calloc(1, sizeof *h);
-    h->ro = 1;
     h->base = (uint64_t)high << 32 | low;
     if ((h->f = fopen(fn, "rb")) && mountfat(h))
         return h;
@@ -691,7 +690,7 @@ void *CreateCDIsoIma(const char *fn)
     IMA *h = calloc(1, sizeof *h);
     uint8_t b[2048];
     int n = 32;
-    h->iso = h->ro = 1;
+    h->iso = 1;
     if ((h->f = fopen(fn, "rb")) && rd(h, 16 * 2048, b, 2048) && b[0] == 1 && !memcmp(b + 1, "CD001", 5)) {
         while (n && b[40 + n - 1] == ' ')
             n--;
