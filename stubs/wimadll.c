@@ -7,6 +7,7 @@
  * libwimadll.so, which Mono loads for "wimadll.dll".
  */
 #define _GNU_SOURCE
+#include <ctype.h>
 #include <fcntl.h>
 #include <stdint.h>
 #include <stdio.h>
@@ -868,7 +869,7 @@ BOOL SetLabel(void *p, const char *label)
         return 0;
     memset(name, ' ', 11);
     for (i = 0; i < 11 && label[i]; i++)
-        name[i] = label[i] >= 'a' && label[i] <= 'z' ? label[i] - 32 : label[i];
+        name[i] = toupper((unsigned char)label[i]);
     b = rawdir(h, &h->dir[0], &len);
     for (i = 0; i + 32 <= len; i += 32) {
         if (b[i] && b[i] != 0xE5 && (b[i + 11] & 0x3F) != 0x0F && b[i + 11] & 0x08) {
@@ -889,6 +890,12 @@ BOOL SetLabel(void *p, const char *label)
     return 1;
 }
 
+/* A character allowed in a short name. */
+static int shortchar(char c)
+{
+    return (c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || (c && strchr("!#$%&'()-@^_`{}~", c));
+}
+
 /* Fills the 11 bytes of a short name when name is a valid upper-case 8.3 name. */
 static int valid83(const char *name, uint8_t *sn)
 {
@@ -897,7 +904,7 @@ static int valid83(const char *name, uint8_t *sn)
     if (!n || n > 8 || e > 3 || (dot && (!e || strchr(dot + 1, '.'))))
         return 0;
     for (const char *s = name; *s; s++)
-        if (s != dot && !((*s >= 'A' && *s <= 'Z') || (*s >= '0' && *s <= '9') || strchr("!#$%&'()-@^_`{}~", *s)))
+        if (s != dot && !shortchar(*s))
             return 0;
     memset(sn, ' ', 11);
     memcpy(sn, name, n);
@@ -913,15 +920,15 @@ static void shortname(const char *name, int k, uint8_t *sn)
     int n = 0, e = 0, t = sprintf(tail, "~%d", k);
     memset(sn, ' ', 11);
     for (const char *s = name; *s && (!dot || s < dot) && n < 8 - t; s++) {
-        char c = *s >= 'a' && *s <= 'z' ? *s - 32 : *s;
-        if ((c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || (c && strchr("!#$%&'()-@^_`{}~", c)))
+        char c = toupper((unsigned char)*s);
+        if (shortchar(c))
             base[n++] = c;
     }
     memcpy(sn, base, n);
     memcpy(sn + n, tail, t);
     for (const char *s = dot ? dot + 1 : ""; *s && e < 3; s++) {
-        char c = *s >= 'a' && *s <= 'z' ? *s - 32 : *s;
-        if ((c >= 'A' && c <= 'Z') || (c >= '0' && c <= '9') || strchr("!#$%&'()-@^_`{}~", c))
+        char c = toupper((unsigned char)*s);
+        if (shortchar(c))
             sn[8 + e++] = c;
     }
 }
