@@ -355,9 +355,8 @@ namespace WinImage
 
 		public override int GetHashCode()
 		{
-			// The hash comes from object identity, not the Key, so two objects that are Equals by
-			// Key can still hash differently.
-			return base.GetHashCode();
+			// The hash comes from the Key, as Equals does, so objects that are Equals hash alike.
+			return sKey.GetHashCode();
 		}
 		#endregion
 	}

@@ -44,6 +44,8 @@ namespace WinImage
 					isoCurNode.Children.Clear();
 			}
 
+			iFiles = 0;
+			iFolders = 0;
 			base.Clear();
 		}
 
@@ -66,7 +68,7 @@ namespace WinImage
 			if (sKey.Length == 0)
 				return true;
 
-			return base[sSection].Children.ContainsKey(sKey);
+			return base[sSection].Children != null && base[sSection].Children.ContainsKey(sKey);
 		}
 
 		public bool ContainsValue(IsoObject Item)
@@ -102,12 +104,12 @@ namespace WinImage
 			foreach (IsoObject Item in this.Values)
 			{
 				// The search gives up after the first name that matches, even if the rest of the
-				// path is then not found.
+				// path is then not found, or the name is a file's.
 				if (Item.LongName.ToLower() == sSection.ToLower())
 					if (sKey == string.Empty)
 						return Item;
 					else
-						return Item.Children.LocateValue(sKey);
+						return Item.Children == null ? null : Item.Children.LocateValue(sKey);
 			}
 
 			return null;
@@ -132,7 +134,7 @@ namespace WinImage
 				if (sKey.Length == 0)
 					return base[sSection];
 
-				return base[sSection].Children[sKey];
+				return base[sSection].Children == null ? null : base[sSection].Children[sKey];
 			}
 		}
 
@@ -152,11 +154,24 @@ namespace WinImage
 
 			if (sKey.Length == 0)
 			{
+				// Undo what Add and the selection added to the counts and the totals above.
+				IsoObject Item = base[sSection];
+				Item.Selected = false;
+				if (Item.ObjectType == IsoObject.ObjType.otDir)
+					iFolders--;
+				else
+					iFiles--;
+
+				if (Item.Parent != null)
+					Item.Parent.Size -= Item.Size;
+
+				Item.Parent = null;
 				base.Remove(sSection);
 				return;
 			}
 
-			base[sSection].Children.Remove(sKey);
+			if (base[sSection].Children != null)
+				base[sSection].Children.Remove(sKey);
 		}
 		#endregion
 	}

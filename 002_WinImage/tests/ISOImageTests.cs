@@ -136,11 +136,22 @@ namespace WinImage.Tests
                 Assert.Equal("root:D0:D1:F2", iso.ImageRoot.Children.LocateValue("docs/Sub\\c.bin").Key);
                 Assert.True(iso.ImageRoot.Children.ContainsValue("DOCS\\A.TXT"));
                 Assert.False(iso.ImageRoot.Children.ContainsValue("DOCS\\NONE.TXT"));
+                Assert.Null(iso.ImageRoot.Children.LocateValue("README.TXT\\X"));
                 Assert.True(iso.Files.ContainsKey("root:D0:D1:F2"));
                 Assert.False(iso.Files.ContainsKey("root:D0:D9"));
+                Assert.False(iso.Files.ContainsKey("root:F3:F0"));
                 Assert.Null(iso.Files["root:D9"]);
+                Assert.Null(iso.Files["root:F3:F0"]);
+
+                // Removing a selected file takes it out of the counts, sizes and selection.
+                iso.Files["root:D0:D1"].Selected = true;
                 iso.Files.Remove("root:D0:D1:F2");
                 Assert.False(iso.Files.ContainsKey("root:D0:D1:F2"));
+                Assert.Equal(0, iso.Files["root:D0:D1"].FileCount);
+                Assert.Equal(500, iso.Files["root:D0"].Size);
+                Assert.Equal(600, iso.TotalSize);
+                Assert.Equal(1, iso.SelectedFiles);
+                Assert.Equal(100, iso.SelectedSize);
             }
         }
 
