@@ -70,9 +70,8 @@ namespace WinImage
 			// handle is still released by Dispose.
 			iImgHandle = Wimadll.CreateCDIsoIma(ImageName);
 
-			// Capacity 32 grows up to a maximum of 256, matching the buffer size passed to
-			// GetCurDir.
-			StringBuilder Name = new StringBuilder(32, 256);
+			// Capacity 256, matching the buffer size passed to GetCurDir.
+			StringBuilder Name = new StringBuilder(256, 256);
 			if (Wimadll.GetCurDir(iImgHandle, Name, 256))
 			{
 				IsoObject isoRoot = new IsoObject();
@@ -130,7 +129,7 @@ namespace WinImage
 		/// </summary>
 		public bool ExtractFiles(string Destination)
 		{
-			if (iImgHandle == System.IntPtr.Zero)
+			if (iImgHandle == System.IntPtr.Zero || Root == null)
 			{
 				wiError.ErrorCause = "No Image Loaded For File Extraction.";
 				wiError.ErrorSource = "ExtractFiles";
@@ -169,8 +168,8 @@ namespace WinImage
 			string strPrompt;
 			BulkWorker bwThreadWorker = new BulkWorker(iImgHandle);
 			bwThreadWorker.Destination = Destination;
-			// The check covers every file in the tree, selected or not, so an unselected file that
-			// exists can still trigger the overwrite policy.
+			// The check covers only the selected files; an unselected file that exists is left
+			// alone and does not trigger the overwrite policy.
 			if (CheckExistance(Destination, Root))
 			{
 				switch (Overwrite)
@@ -294,7 +293,7 @@ namespace WinImage
 				if (isoCurNode.ObjectType == IsoObject.ObjType.otDir)
 					bRes = bRes || CheckExistance(sDestFile, isoCurNode);
 				else
-					bRes = bRes || File.Exists(sDestFile);
+					bRes = bRes || (isoCurNode.Selected && File.Exists(sDestFile));
 				// The walk stops at the first existing file found.
 				if (bRes)
 					break;

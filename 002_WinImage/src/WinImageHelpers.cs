@@ -37,8 +37,10 @@ namespace WinImage
 			long TotalBytes;
 			long TotalFreeBytes;
 
-			// First get the location where we will extract to.
-			bool bRes = GetDiskFreeSpace(Path.GetPathRoot(sDestination), out FreeUserBytes, out TotalBytes, out TotalFreeBytes);
+			// First get the location where we will extract to: the root of its full path, ending
+			// in a separator as the call needs for a share.
+			string sRoot = Path.GetPathRoot(Path.GetFullPath(sDestination)).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
+			bool bRes = GetDiskFreeSpace(sRoot, out FreeUserBytes, out TotalBytes, out TotalFreeBytes);
 
 			// A failed query counts as no free space, so extraction is refused rather than
 			// attempted.

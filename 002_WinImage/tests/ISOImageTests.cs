@@ -180,10 +180,15 @@ namespace WinImage.Tests
                 Assert.False(iso.ExtractFiles(Dest));
                 Assert.Equal("No Files Or Folders Selected For Extraction.", iso.LastError.ErrorCause);
 
-                iso.Files["root:F3"].Selected = true;
+                // An existing file that is not selected is no reason to refuse.
                 Directory.CreateDirectory(Dest);
                 File.WriteAllText(Path.Combine(Dest, "README.TXT"), "old");
                 iso.Overwrite = ISOImage.OverwriteType.NO;
+                iso.Files["root:D0:F0"].Selected = true;
+                Assert.True(iso.ExtractFiles(Dest), iso.LastError.ErrorCause);
+                iso.Files["root:D0:F0"].Selected = false;
+
+                iso.Files["root:F3"].Selected = true;
                 Assert.False(iso.ExtractFiles(Dest));
                 Assert.Equal("One Or More Files Already Exist In The Destination Directory.", iso.LastError.ErrorCause);
                 iso.Overwrite = ISOImage.OverwriteType.PROMPT;
