@@ -194,13 +194,12 @@ Module Wimadll
     Public Declare Function ExtractFileVirtualCB Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal pEventNotifCallBack As WimCB, ByVal lpUsrParam As IntPtr, ByVal pFileIoCallBack As WimWrCB, ByVal dwMaxVirtualBufSize As Integer, ByVal lpParamUsrExtractOut As IntPtr, ByVal uiPosDir As Integer, ByRef lpPath As String, ByRef lpFullName As String) As Boolean
     Public Declare Function CheckSpaceForFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal dwSize As Integer) As Boolean
     Public Declare Function IfInjectPossibleButNeedReplace Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpFn As String, ByRef lpdwSize As Integer, ByRef lpShortName As String, ByRef lpShortExt As String, ByRef lpNameWhenInjected As String) As Boolean
-    Public Declare Function RmDir_Renamed Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer) As Boolean
+    Public Declare Function RmDir_Renamed Lib "wimadll.dll" Alias "RmDir" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer) As Boolean
     Public Declare Function DeleteFileNameExt Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpNom As String, ByRef lpExt As String, ByVal fRealDel As Boolean) As Boolean
-    Public Declare Function MoveFileToDir Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpName As String, ByRef lpExt As String, ByRef lpszDestDir As String, ByVal lpfReplaceNeeded As Boolean, ByVal fDoRealMove As Boolean, ByVal fDoReplaceIfNeeded As Boolean, ByVal lpdwErrInfo As Integer) As Boolean
+    Public Declare Function MoveFileToDir Lib "wimadll.dll" (ByVal Ima As IntPtr, ByRef lpName As String, ByRef lpExt As String, ByRef lpszDestDir As String, ByRef lpfReplaceNeeded As Boolean, ByVal fDoRealMove As Boolean, ByVal fDoReplaceIfNeeded As Boolean, ByRef lpdwErrInfo As Integer) As Boolean
     Public Declare Function RenameFile Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer, ByRef lpNewLongName As String) As Boolean
 	
-    ' modi no cast error
-    Public Declare Function ChangeDateAndAttribute Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer, ByRef NewAttr As Byte, ByRef NewDosDate As Short, ByRef NewDosTime As Short, ByRef Newdir_CreateMSec As Byte, ByRef lpwNewdir_CreateTime As Short, ByRef Newdir_CreateDate As Short, ByRef lpwNewdir_LastAccessDate As Short) As Object
+    Public Declare Function ChangeDateAndAttribute Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal uiPosDir As Integer, ByRef NewAttr As Byte, ByRef NewDosDate As Short, ByRef NewDosTime As Short, ByRef Newdir_CreateMSec As Byte, ByRef lpwNewdir_CreateTime As Short, ByRef Newdir_CreateDate As Short, ByRef lpwNewdir_LastAccessDate As Short) As Boolean
     Public Declare Function ReadData Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal dwPos As Integer, ByVal dwSize As Integer, ByRef lpBuf As String) As Boolean
     Public Declare Function WriteData Lib "wimadll.dll" (ByVal Ima As IntPtr, ByVal dwPos As Integer, ByVal dwSize As Integer, ByRef lpBuf As String) As Boolean
 	
