@@ -89,10 +89,10 @@ Public Class frmWinPOC
         End If
         Exit Function
 ErrorFound:
-        ' Only error 53 clears FBool, and Resume Next then falls through to the default False
-        ' return.
+        ' Only errors 53 and 76 clear FBool, and Resume Next then falls through to the default
+        ' False return.
         Select Case Err.Number
-            Case 53 ' File Doesn't exist.
+            Case 53, 76 ' File or its folder doesn't exist.
                 FBool = False
             Case Else
         End Select
@@ -118,6 +118,9 @@ ErrorFound:
         If (txtFilename.Text = "") Then
             txtInformation.Text = " Please select file"
             txtInformation.Focus()
+            DeleteIma(hima)
+            btnBrowse.Enabled = True
+            Exit Sub
         End If
         Dim strFullName As String
         strFullName = txtFilename.Text
@@ -142,7 +145,7 @@ ErrorFound:
     '-----------------------------------
     ' Count sub directoy stats 
     '-----------------------------------
-    Private Sub CountSubDir(ByVal Ima As IntPtr, ByVal uiPosInDir As Integer, ByRef dwNbFile As Integer, ByRef dwTotalSize As Integer)
+    Private Sub CountSubDir(ByVal Ima As IntPtr, ByVal uiPosInDir As Integer, ByRef dwNbFile As Integer, ByRef dwTotalSize As Long)
         Dim dirInf As DIRINFO
         Dim iNbEntry As Integer
         ' If positioning fails the counters are left unchanged and the directory restore below is
@@ -165,9 +168,9 @@ ErrorFound:
             Else
                 dwNbFile = dwNbFile + 1
 
-                ' The totals are Integer, so a tree larger than 2,147,483,647 bytes raises
-                ' OverflowException.
-                dwTotalSize = dwTotalSize + dirInf.dwSize
+                ' The total is Long, and each size is read as unsigned, so trees and files past
+                ' 2 GB add up.
+                dwTotalSize = dwTotalSize + (dirInf.dwSize And &HFFFFFFFFL)
             End If
         Next
 
@@ -184,6 +187,11 @@ ErrorFound:
 
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
+        ' An image that did not open leaves its message, and only Browse, to choose again.
+        If hima = IntPtr.Zero Then
+            btnBrowse.Enabled = True
+            Exit Sub
+        End If
         iNbFile = GetNbEntryCurDir(hima)
 
         If (iNbFile = 0) Then
@@ -203,7 +211,7 @@ ErrorFound:
                 txtInformation.Text = txtInformation.Text & CStr(iRcnt + 1) & ":" & strName
                 If (dirInf.fIsSubDir <> 0) Then
                     Dim nbfile As Integer
-                    Dim totalsize As Integer
+                    Dim totalsize As Long
                     ' CountSubDir only adds to these, so they must start at zero for each
                     ' subdirectory.
                     nbfile = 0
@@ -253,6 +261,7 @@ ErrorFound:
     Private Sub btnExtractFiles_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExtractFiles.Click
         Dim strFilename As String
         Dim retbool As Boolean, hima As IntPtr, i As Integer, iNbFile As Integer
+        Dim iNbFileCreated As Integer
 
         ' Close all button during processing 
         btnReadImage.Enabled = False
@@ -263,6 +272,10 @@ ErrorFound:
 
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
+        If hima = IntPtr.Zero Then
+            btnBrowse.Enabled = True
+            Exit Sub
+        End If
 
         'Check directory exists if not then create one 
         If Me.FileExist("D:\Howler") = False Then
@@ -277,11 +290,14 @@ ErrorFound:
         For i = 0 To iNbFile - 1
             retbool = ExtractFileCB(hima, AddressOf WimaCallBackProc, _
             CType(0, IntPtr), i, "D:\Howler", "")
+            If retbool = True Then
+                iNbFileCreated = iNbFileCreated + 1
+            End If
         Next
         If iNbFile = 0 Then
             txtInformation.Text = "Image file Contains :   " & iNbFile.ToString() & " files "
         Else
-            txtInformation.Text = iNbFile.ToString() + " files " & "- extracted to D:\Howler"
+            txtInformation.Text = iNbFileCreated.ToString() + " files " & "- extracted to D:\Howler"
         End If
 
         ' Enable Files for use 
@@ -307,8 +323,7 @@ ErrorFound:
         btnReadImage.Enabled = False
         btnWriteImage.Enabled = False
        
-        ' On this branch no Return runs, so the function yields IntPtr.Zero and callers carry on
-        ' with a zero handle.
+        ' On this branch no Return runs, so the function yields IntPtr.Zero, which callers check.
         If Me.FileExist(strFilename) = False Then
             txtInformation.Text = "File does not Exists "
         Else
@@ -341,11 +356,11 @@ ErrorFound:
 
                     dwPos = sdp.diItem(pidx).dwPosPartition
                     ' The sector number times 512 gives the byte offset, e.g. dwPos 63 gives
-                    ' 32,256. The product is Integer, so it fits only while dwPos is below
-                    ' 4,194,304.
-                    lWPosInFile = CType(dwPos * 512, Integer)
+                    ' 32,256. The shift keeps its low 32 bits without overflow, and the high part
+                    ' counts the whole 4 GB above them.
+                    lWPosInFile = CType(dwPos << 9, Integer)
                     ' even though the parameter is a LONG type, the value will be considered Unsigned;so you can use Values up to 4GB(65535 * 65535)
-                    lHPosInFile = CType(dwPos / (65536 * 128), Integer)
+                    lHPosInFile = CType(dwPos \ (65536 * 128), Integer)
 
                     hima = OpenLargeImageFile(IntPtr.Zero, strFilename, lWPosInFile, lHPosInFile, True)
                     If hima <> IntPtr.Zero Then
@@ -374,6 +389,8 @@ ErrorFound:
             If retbool = True Then
                 Return hima
             Else
+                txtInformation.Text = "Image file could not be opened "
+                If hima <> IntPtr.Zero Then DeleteIma(hima)
                 Return IntPtr.Zero
             End If
         End If
@@ -393,6 +410,10 @@ ErrorFound:
 
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
+        If hima = IntPtr.Zero Then
+            btnBrowse.Enabled = True
+            Exit Sub
+        End If
 
         'Check directory exists if not then create one 
         If Me.FileExist("D:\Howler") = False Then
@@ -477,6 +498,10 @@ ErrorFound:
         Dim strFilename As String
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
+        If hima = IntPtr.Zero Then
+            btnBrowse.Enabled = True
+            Exit Sub
+        End If
         txtInformation.Text = ""
         iNbFile = GetNbEntryCurDir(hima)
         ' Now extract all the files can inculde xml or other binary data 

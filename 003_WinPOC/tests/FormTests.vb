@@ -132,18 +132,19 @@ Public Class FormTests
         Click("btnReadImage")
         Assert.Equal(expected.Replace("1:Data", "1:DATA"), Info())
 
-        ' A raw disk with an MBR: the first partition is empty, the second holds the volume.
+        ' A raw disk with an MBR: the first partition is empty, the second, 3 GiB in, holds the volume.
         Using f = File.Create(Path.Combine(dir, "disk.vhd"))
-            f.SetLength(8 << 20)
+            f.SetLength((3L << 30) + (4 << 20))
         End Using
         Dim psi As New ProcessStartInfo("sfdisk", "-q disk.vhd") With {.WorkingDirectory = dir, .UseShellExecute = False, .RedirectStandardInput = True}
         Using p = Process.Start(psi)
-            p.StandardInput.Write("label: dos" & vbLf & "start=2048, size=2048, type=83" & vbLf & "start=4096, size=8192, type=6" & vbLf)
+            p.StandardInput.Write("label: dos" & vbLf & "start=2048, size=2048, type=83" & vbLf & "start=6291456, size=8192, type=6" & vbLf)
             p.StandardInput.Close()
             p.WaitForExit()
         End Using
-        Run("mkfs.fat", "--offset 4096 disk.vhd 8192")
-        Run("mcopy", "-i disk.vhd@@2M -s src/hello.xml src/notes.txt src/Data ::/")
+        Run("mkfs.fat", "-C part.img 4096")
+        Run("mcopy", "-i part.img -s src/hello.xml src/notes.txt src/Data ::/")
+        Run("dd", "if=part.img of=disk.vhd bs=1M seek=3072 conv=notrunc status=none")
         Choose("disk.vhd")
         dialogsClosed = 0
         Click("btnReadImage")
@@ -156,7 +157,7 @@ Public Class FormTests
     Public Sub ExtractFilesWritesEveryRootFile()
         Choose(MakeFloppy("a.vfd"))
         Click("btnExtractFiles")
-        Assert.Equal("3 files - extracted to D:\Howler", Info())
+        Assert.Equal("2 files - extracted to D:\Howler", Info())
         Assert.Equal({"HELLO.XML", "NOTES.TXT"}, Directory.GetFiles(howler).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Equal("some notes", File.ReadAllText(Path.Combine(howler, "NOTES.TXT")))
         Assert.Equal("Extracting file NOTES.TXT 100%", Ctl("InfoTextBox").Text)
@@ -189,11 +190,13 @@ Public Class FormTests
 
         Choose("missing.vfd")
         Click("btnReadImage")
-        Assert.Equal("Image file Contains :   0 files ", Info())
+        Assert.Equal("File does not Exists ", Info())
 
         File.WriteAllText(Path.Combine(dir, "not an image.ima"), "just text")
         Choose("not an image.ima")
         Click("btnExtractFiles")
-        Assert.Equal("Image file Contains :   0 files ", Info())
+        Assert.Equal("Image file could not be opened ", Info())
+        Assert.Equal("btnBrowse", Enabled())
+        Assert.False(Directory.Exists(howler))
     End Sub
 End Class
