@@ -289,7 +289,7 @@ ErrorFound:
         ' not walked.
         For i = 0 To iNbFile - 1
             retbool = ExtractFileCB(hima, AddressOf WimaCallBackProc, _
-            CType(0, IntPtr), i, "D:\Howler", "")
+            CType(0, IntPtr), i, "D:\Howler", Space(260))
             If retbool = True Then
                 iNbFileCreated = iNbFileCreated + 1
             End If
@@ -439,7 +439,7 @@ ErrorFound:
                 End If
                 strExt = strExt.ToLower()
                 If (strExt = ".xml") Then
-                    retbool = ExtractFile(hima, dirInf.uiPosInDir, "D:\Howler", "")
+                    retbool = ExtractFile(hima, dirInf.uiPosInDir, "D:\Howler", Space(260))
                     If retbool = True Then
                         iNbFileCreated = iNbFileCreated + 1
                     End If
@@ -536,7 +536,7 @@ ErrorFound:
                     strextrGlobal = "" 'reinitialise content to  ""
                     ' The chunk size here must stay equal to the buffer length assumed in
                     ' WimWrCBDemo.
-                    retbool = ExtractFileVirtual(hima, WimWrCB_, 32768, CType(666, IntPtr), posindir, "D:\Howler", "")
+                    retbool = ExtractFileVirtual(hima, WimWrCB_, 32768, CType(666, IntPtr), posindir, "D:\Howler", Space(260))
 
                     If retbool = True Then
                         iNbFileCreated = iNbFileCreated + 1

@@ -166,9 +166,13 @@ Public Class FormTests
     <Fact>
     Public Sub ExtractXmlFilesWritesOnlyXml()
         Choose(MakeFloppy("a.vfd"))
+        ' A long name, which each extraction writes back into the name buffer it is given.
+        Dim longName = New String("x"c, 200) & ".xml"
+        File.WriteAllText(Path.Combine(dir, longName), "<b/>")
+        Run("mcopy", "-i a.vfd " & longName & " ::/")
         Click("btnExtractXmlFiles")
-        Assert.Equal("1 files - extracted to D:\Howler", Info())
-        Assert.Equal({Path.Combine(howler, "HELLO.XML")}, Directory.GetFiles(howler))
+        Assert.Equal("2 files - extracted to D:\Howler", Info())
+        Assert.Equal({"HELLO.XML", longName}, Directory.GetFiles(howler).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Equal("<a>hello</a>", File.ReadAllText(Path.Combine(howler, "HELLO.XML")))
     End Sub
 
