@@ -473,10 +473,10 @@ ErrorFound:
             Dim strfromBuf As String
             strfromBuf = System.Text.Encoding.Default.GetString(Buf.bItem)
             If (dwDataSize < 32768) Then
-                ' Trimming by character index matches the byte count only while the default ANSI
-                ' code page is single-byte. The 32768 must equal the chunk size passed to
-                ' ExtractFileVirtual.
-                strfromBuf = strfromBuf.Remove(dwDataSize, 32768 - dwDataSize)
+                ' Only the characters that the first dwDataSize bytes decode to are kept, so a
+                ' character of several bytes counts once. The 32768 must equal the chunk size
+                ' passed to ExtractFileVirtual.
+                strfromBuf = strfromBuf.Remove(System.Text.Encoding.Default.GetCharCount(Buf.bItem, 0, dwDataSize))
             End If
             strextrGlobal = strextrGlobal & strfromBuf
 
@@ -540,7 +540,7 @@ ErrorFound:
 
                     If retbool = True Then
                         iNbFileCreated = iNbFileCreated + 1
-                        strwriteXml = strwriteXml & "content of '" & dirInf.longname & "'" & vbCrLf & strextrGlobal & vbCrLf & "Length of '" & dirInf.longname & "' is " & CStr(strextrGlobal.Length) & " bytes " & vbCrLf
+                        strwriteXml = strwriteXml & "content of '" & dirInf.longname & "'" & vbCrLf & strextrGlobal & vbCrLf & "Length of '" & dirInf.longname & "' is " & CStr(System.Text.Encoding.Default.GetByteCount(strextrGlobal)) & " bytes " & vbCrLf
 
                     End If
                 End If

@@ -178,9 +178,11 @@ Public Class FormTests
 
     <Fact>
     Public Sub ViewXmlFilesShowsContentAndLength()
+        ' UTF-8 text, with a character of two bytes.
+        File.WriteAllText(Path.Combine(dir, "src", "hello.xml"), "<a>héllo</a>")
         Choose(MakeFloppy("a.vfd"))
         Click("btnViewXmlFiles")
-        Assert.Equal("content of 'HELLO.XML'" & vbLf & "<a>hello</a>" & vbLf & "Length of 'HELLO.XML' is 12 bytes " & vbLf _
+        Assert.Equal("content of 'HELLO.XML'" & vbLf & "<a>héllo</a>" & vbLf & "Length of 'HELLO.XML' is 13 bytes " & vbLf _
                      & "content of 'NOTES.TXT'" & vbLf & "some notes" & vbLf & "Length of 'NOTES.TXT' is 10 bytes " & vbLf _
                      & "2 files - extracted to D:\Howler", Info())
         Assert.False(File.Exists(Path.Combine(howler, "HELLO.XML")))
