@@ -188,10 +188,7 @@ ErrorFound:
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
         ' An image that did not open leaves its message, and only Browse, to choose again.
-        If hima = IntPtr.Zero Then
-            btnBrowse.Enabled = True
-            Exit Sub
-        End If
+        If hima = IntPtr.Zero Then Exit Sub
         iNbFile = GetNbEntryCurDir(hima)
 
         If (iNbFile = 0) Then
@@ -272,10 +269,7 @@ ErrorFound:
 
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
-        If hima = IntPtr.Zero Then
-            btnBrowse.Enabled = True
-            Exit Sub
-        End If
+        If hima = IntPtr.Zero Then Exit Sub
 
         'Check directory exists if not then create one 
         If Me.FileExist("D:\Howler") = False Then
@@ -323,9 +317,11 @@ ErrorFound:
         btnReadImage.Enabled = False
         btnWriteImage.Enabled = False
        
-        ' On this branch no Return runs, so the function yields IntPtr.Zero, which callers check.
+        ' On this branch no Return runs, so the function yields IntPtr.Zero, which callers check;
+        ' Browse is enabled again to choose another file, as when the image does not open.
         If Me.FileExist(strFilename) = False Then
             txtInformation.Text = "File does not Exists "
+            btnBrowse.Enabled = True
         Else
             Dim tmp As String, tmp2 As String, dRet As Integer, iNbPart As Integer
 
@@ -391,6 +387,7 @@ ErrorFound:
             Else
                 txtInformation.Text = "Image file could not be opened "
                 If hima <> IntPtr.Zero Then DeleteIma(hima)
+                btnBrowse.Enabled = True
                 Return IntPtr.Zero
             End If
         End If
@@ -410,10 +407,7 @@ ErrorFound:
 
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
-        If hima = IntPtr.Zero Then
-            btnBrowse.Enabled = True
-            Exit Sub
-        End If
+        If hima = IntPtr.Zero Then Exit Sub
 
         'Check directory exists if not then create one 
         If Me.FileExist("D:\Howler") = False Then
@@ -498,10 +492,7 @@ ErrorFound:
         Dim strFilename As String
         strFilename = txtFilename.Text
         hima = ReadImage(strFilename)
-        If hima = IntPtr.Zero Then
-            btnBrowse.Enabled = True
-            Exit Sub
-        End If
+        If hima = IntPtr.Zero Then Exit Sub
         txtInformation.Text = ""
         iNbFile = GetNbEntryCurDir(hima)
         ' Now extract all the files can inculde xml or other binary data 
