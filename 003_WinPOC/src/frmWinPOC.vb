@@ -113,7 +113,7 @@ ErrorFound:
 
         strDir = ""
         hima = CreateMemFatHima()
-        res = MakeEmptyImage(hima, 8)
+        res = MakeEmptyImage(hima, FLOPPY_DMF2048K)
         SetLabel(hima, "BasicSdk")
         If (txtFilename.Text = "") Then
             txtInformation.Text = " Please select file"
@@ -125,7 +125,7 @@ ErrorFound:
         Dim strFullName As String
         strFullName = txtFilename.Text
         retint = InjectFile(hima, strFullName, ftype, Item, "Injected.xml")
-        retint1 = WriteImaFile(hima, CType(0, IntPtr), "D:\HowlerScoring.vfd", False, False, 5, 0, "Howler.ima")
+        retint1 = WriteImaFile(hima, IntPtr.Zero, "D:\HowlerScoring.vfd", False, False, 5, 0, "Howler.ima")
 
         retBool = GetCurDir(hima, strDir, 1000)
 
@@ -150,9 +150,9 @@ ErrorFound:
         Dim iNbEntry As Integer
         ' If positioning fails the counters are left unchanged and the directory restore below is
         ' not run.
-        If Not (ChDirPos(Ima, 52, uiPosInDir)) Then Exit Sub
+        If Not (ChDirPos(Ima, CDM_ENTRY, uiPosInDir)) Then Exit Sub
         dirInf = New DIRINFO()
-        RefreshInternalBufferDirInfo(Ima, 73, iNbEntry)
+        RefreshInternalBufferDirInfo(Ima, SORT_NAME, iNbEntry)
         For i As Integer = 0 To iNbEntry - 1
             GetBufferDirInfoItem(Ima, dirInf, i)
             ' Following "." or ".." would recurse into the same or parent directory without end.
@@ -164,7 +164,7 @@ ErrorFound:
                 ' The recursive call above refills the shared entry buffer with the subdirectory's
                 ' listing, so it is re-read here before the next index is used; without this the
                 ' loop would read the child's entries.
-                RefreshInternalBufferDirInfo(Ima, 73, iNbEntry)
+                RefreshInternalBufferDirInfo(Ima, SORT_NAME, iNbEntry)
             Else
                 dwNbFile = dwNbFile + 1
 
@@ -176,7 +176,7 @@ ErrorFound:
 
         ' The caller refreshes the buffer right after this returns, so whatever directory this
         ' leaves current is the one the caller lists next.
-        ChDir_Renamed(Ima, 51)
+        ChDir_Renamed(Ima, CDM_UPPER)
     End Sub
 
     Private Sub btnReadImage_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReadImage.Click
@@ -198,7 +198,7 @@ ErrorFound:
         End If
         dirInf = New DIRINFO()
 
-        If (RefreshInternalBufferDirInfo(hima, 73, iNbEntry)) Then
+        If (RefreshInternalBufferDirInfo(hima, SORT_NAME, iNbEntry)) Then
             txtInformation.Text = txtInformation.Text & vbCrLf
             For iRcnt = 0 To iNbEntry - 1
                 Dim strName As String
@@ -216,7 +216,7 @@ ErrorFound:
                     CountSubDir(hima, dirInf.uiPosInDir, nbfile, totalsize)
                     ' Same reason as in CountSubDir: the count just walked a subdirectory and
                     ' replaced the buffer, so the listing is refreshed before iRcnt moves on.
-                    RefreshInternalBufferDirInfo(hima, 73, iNbEntry)
+                    RefreshInternalBufferDirInfo(hima, SORT_NAME, iNbEntry)
                     txtInformation.Text = txtInformation.Text & " contain " & CStr(nbfile) & " files, " & CStr(totalsize) & " bytes"
                 End If
                 txtInformation.Text = txtInformation.Text & vbCrLf
@@ -233,7 +233,7 @@ ErrorFound:
         WimaCallBackProc = 0
 
         ' Every other event returns 0 without reading lpParam.
-        If (dwEvent <> 2147418122) Then
+        If (dwEvent <> DWEV_PROGRESSPERCENT) Then
             Exit Function
         End If
 
@@ -283,7 +283,7 @@ ErrorFound:
         ' not walked.
         For i = 0 To iNbFile - 1
             retbool = ExtractFileCB(hima, AddressOf WimaCallBackProc, _
-            CType(0, IntPtr), i, "D:\Howler", Space(260))
+            IntPtr.Zero, i, "D:\Howler", Space(260))
             If retbool = True Then
                 iNbFileCreated = iNbFileCreated + 1
             End If
@@ -336,9 +336,9 @@ ErrorFound:
                 Dim sdp As PARTDESCArray, dwNbPartMax As Integer
 
 
-                ' This gives 33 slots (0 to 32), while 32 is passed as the maximum.
-                ReDim sdp.diItem(32)
-                dRet = MakePartitionList(strFilename, "", iNbPart, dwNbPartMax, 32, sdp)
+                ' This gives 33 slots (0 to 32), while MAXPARTITION (32) is passed as the maximum.
+                ReDim sdp.diItem(MAXPARTITION)
+                dRet = MakePartitionList(strFilename, "", iNbPart, dwNbPartMax, MAXPARTITION, sdp)
 
                 MsgBox("dwRetMakeList=" & dRet & "part found=" & iNbPart)
                 Dim pidx As Integer
@@ -420,7 +420,7 @@ ErrorFound:
         iNbFile = GetNbEntryCurDir(hima)
         dirInf = New DIRINFO()
         iNbFileCreated = 0
-        If (RefreshInternalBufferDirInfo(hima, 73, iNbEntry)) Then
+        If (RefreshInternalBufferDirInfo(hima, SORT_NAME, iNbEntry)) Then
             For iRcnt = 0 To iNbEntry - 1
                 GetBufferDirInfoItem(hima, dirInf, iRcnt)
 
@@ -466,9 +466,9 @@ ErrorFound:
         If (dwDataSize > 0) Then
             Dim strfromBuf As String
             strfromBuf = System.Text.Encoding.Default.GetString(Buf.bItem)
-            If (dwDataSize < 32768) Then
+            If (dwDataSize < MAXSIZEBYTEARRAY) Then
                 ' Only the characters that the first dwDataSize bytes decode to are kept, so a
-                ' character of several bytes counts once. The 32768 must equal the chunk size
+                ' character of several bytes counts once. MAXSIZEBYTEARRAY is also the chunk size
                 ' passed to ExtractFileVirtual.
                 strfromBuf = strfromBuf.Remove(System.Text.Encoding.Default.GetCharCount(Buf.bItem, 0, dwDataSize))
             End If
@@ -504,7 +504,7 @@ ErrorFound:
         dirInf = New DIRINFO()
         iNbFileCreated = 0
         strwriteXml = "" ' intialising content to " " 
-        If (RefreshInternalBufferDirInfo(hima, 73, iNbEntry)) Then
+        If (RefreshInternalBufferDirInfo(hima, SORT_NAME, iNbEntry)) Then
             For iFileEnum = 0 To iNbEntry - 1
                 GetBufferDirInfoItem(hima, dirInf, iFileEnum)
 
@@ -527,7 +527,7 @@ ErrorFound:
                     strextrGlobal = "" 'reinitialise content to  ""
                     ' The chunk size here must stay equal to the buffer length assumed in
                     ' WimWrCBDemo.
-                    retbool = ExtractFileVirtual(hima, WimWrCB_, 32768, CType(666, IntPtr), posindir, "D:\Howler", Space(260))
+                    retbool = ExtractFileVirtual(hima, WimWrCB_, MAXSIZEBYTEARRAY, CType(666, IntPtr), posindir, "D:\Howler", Space(260))
 
                     If retbool = True Then
                         iNbFileCreated = iNbFileCreated + 1
