@@ -191,11 +191,7 @@ ErrorFound:
         If hima = IntPtr.Zero Then Exit Sub
         iNbFile = GetNbEntryCurDir(hima)
 
-        If (iNbFile = 0) Then
-            txtInformation.Text = "Image file Contains :   " & iNbFile.ToString() & " files "
-        Else
-            txtInformation.Text = "Image file Contains :   " & iNbFile.ToString() & " files "
-        End If
+        txtInformation.Text = "Image file Contains :   " & iNbFile.ToString() & " files "
         dirInf = New DIRINFO()
 
         If (RefreshInternalBufferDirInfo(hima, SORT_NAME, iNbEntry)) Then
@@ -242,12 +238,7 @@ ErrorFound:
         End If
 
         Dim pinfo As PROGRESSFILE_SUPINFO
-        Dim obj As Object = System.Runtime.InteropServices.Marshal.PtrToStructure(lpParam, GetType(PROGRESSFILE_SUPINFO))
-        If (obj Is Nothing) Then
-            pinfo = Nothing
-        Else
-            pinfo = CType(obj, PROGRESSFILE_SUPINFO)
-        End If
+        pinfo = System.Runtime.InteropServices.Marshal.PtrToStructure(lpParam, GetType(PROGRESSFILE_SUPINFO))
         ' Only multiples of 5 reach the text box: 37 gives Int(7.4)*5 = 35 and is skipped, 40 is
         ' shown.
         If (Int(dwEventParam / 5) * 5 = dwEventParam) Then
@@ -354,16 +345,12 @@ ErrorFound:
                     ' The sector number times 512 gives the byte offset, e.g. dwPos 63 gives
                     ' 32,256. The shift keeps its low 32 bits without overflow, and the high part
                     ' counts the whole 4 GB above them.
-                    lWPosInFile = CType(dwPos << 9, Integer)
+                    lWPosInFile = dwPos << 9
                     ' even though the parameter is a LONG type, the value will be considered Unsigned;so you can use Values up to 4GB(65535 * 65535)
-                    lHPosInFile = CType(dwPos \ (65536 * 128), Integer)
+                    lHPosInFile = dwPos \ (65536 * 128)
 
                     hima = OpenLargeImageFile(IntPtr.Zero, strFilename, lWPosInFile, lHPosInFile, True)
-                    If hima <> IntPtr.Zero Then
-                        retbool = True
-                    Else
-                        retbool = False
-                    End If
+                    retbool = (hima <> IntPtr.Zero)
 
                     If hima <> IntPtr.Zero Then
                         MsgBox("partition :number :" & pidx & " : opened successfully")
