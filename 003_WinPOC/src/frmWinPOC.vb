@@ -57,7 +57,7 @@ Public Class frmWinPOC
     '---------------------------------------------------------------
     ' Event User clicked on Form to initialise 
     '---------------------------------------------------------------
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub frmWinPOC_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ' The filter accepts any file, so the extension check after browsing is what decides which
         ' buttons are usable.
         dlgFileOpen.Filter = "All files|*.*"
@@ -101,9 +101,9 @@ ErrorFound:
 
     Private Sub btnWriteImage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWriteImage.Click
         Dim res As Boolean
-        Dim retBool As Boolean, Item As Boolean, ftype As Integer
-        Dim strDir As String, retint As Boolean
-        Dim hima As IntPtr, retint1 As Boolean ' handle to the Image 
+        Dim retBool As Boolean, fTooBig As Boolean, dwSize As Integer
+        Dim strDir As String, retInjected As Boolean
+        Dim hima As IntPtr, retWritten As Boolean ' handle to the Image 
 
         btnReadImage.Enabled = False
         btnWriteImage.Enabled = False
@@ -124,12 +124,12 @@ ErrorFound:
         End If
         Dim strFullName As String
         strFullName = txtFilename.Text
-        retint = InjectFile(hima, strFullName, ftype, Item, "Injected.xml")
-        retint1 = WriteImaFile(hima, IntPtr.Zero, "D:\HowlerScoring.vfd", False, False, 5, 0, "Howler.ima")
+        retInjected = InjectFile(hima, strFullName, dwSize, fTooBig, "Injected.xml")
+        retWritten = WriteImaFile(hima, IntPtr.Zero, "D:\HowlerScoring.vfd", False, False, 5, 0, "Howler.ima")
 
         retBool = GetCurDir(hima, strDir, 1000)
 
-        If (retint1 = True) Then
+        If (retWritten = True) Then
 
             txtInformation.Text = " File has been created in  D:\HowlerScoring.vfd.... "
         Else
@@ -314,22 +314,22 @@ ErrorFound:
             txtInformation.Text = "File does not Exists "
             btnBrowse.Enabled = True
         Else
-            Dim tmp As String, tmp2 As String, dRet As Integer, iNbPart As Integer
+            Dim strext As String, strvmdk As String, dRet As Integer, iNbPart As Integer
 
 
-            tmp = Mid(strFilename, Len(strFilename) - 3)
-            tmp = tmp.ToLower()
-            tmp2 = Mid(strFilename, Len(strFilename) - 4)
-            tmp2 = tmp2.ToLower()
+            strext = Mid(strFilename, Len(strFilename) - 3)
+            strext = strext.ToLower()
+            strvmdk = Mid(strFilename, Len(strFilename) - 4)
+            strvmdk = strvmdk.ToLower()
 
-            If (tmp = ".vhd") Or (tmp = ".pfr") Or (tmp2 = ".vmdk") Then
+            If (strext = ".vhd") Or (strext = ".pfr") Or (strvmdk = ".vmdk") Then
                 Dim lWPosInFile As Integer, lHPosInFile As Integer
-                Dim sdp As PARTDESCArray, dwNbPartMax As Integer
+                Dim sdp As PARTDESCArray, iNbFat32 As Integer
 
 
                 ' This gives 33 slots (0 to 32), while MAXPARTITION (32) is passed as the maximum.
                 ReDim sdp.diItem(MAXPARTITION)
-                dRet = MakePartitionList(strFilename, "", iNbPart, dwNbPartMax, MAXPARTITION, sdp)
+                dRet = MakePartitionList(strFilename, "", iNbPart, iNbFat32, MAXPARTITION, sdp)
 
                 MsgBox("dwRetMakeList=" & dRet & "part found=" & iNbPart)
                 Dim pidx As Integer
@@ -361,7 +361,7 @@ ErrorFound:
                     pidx = pidx + 1
 
                 End While
-            ElseIf (tmp = ".iso") Then
+            ElseIf (strext = ".iso") Then
                 hima = CreateCDIsoIma(strFilename)
                 retbool = (hima <> IntPtr.Zero)
             Else
