@@ -29,7 +29,6 @@ namespace CSConsoleSample
             int size = 0;
             int i;
             int l;
-            bool res;
             Wimadll.RefreshInternalBufferDirInfo(hima, 73, ref size);
             for (i = 0; i < size; i++)
             {
@@ -59,7 +58,7 @@ namespace CSConsoleSample
                     { }
                     else
                     {
-                        res = Wimadll.ChDirPos(hima, 52, (int)dirInfo.uiPosInDir);
+                        Wimadll.ChDirPos(hima, 52, (int)dirInfo.uiPosInDir);
                         ProcessDirectory(hima, curdir + longname + "\\", prefixline + " ", true, file_to_extract, path_to_extract);
                         Wimadll.ChDir(hima, 51);
                         Wimadll.RefreshInternalBufferDirInfo(hima, 73, ref size);
@@ -88,7 +87,7 @@ namespace CSConsoleSample
         private static void processpartition(String filename, Wimadll.PARTDESC partdesc, int numpart_show, String file_to_extract, String path_to_extract)
         {
 
-            IntPtr hima = Wimadll.OpenLargeImageFile(new IntPtr(0), filename, (partdesc.dwPosPartition * 512), (partdesc.dwPosPartition / 8388608), true);
+            IntPtr hima = Wimadll.OpenLargeImageFile(IntPtr.Zero, filename, (partdesc.dwPosPartition * 512), (partdesc.dwPosPartition / 8388608), true);
             
             if (hima.ToInt64() != 0)
             {
@@ -116,20 +115,20 @@ namespace CSConsoleSample
         private static void processfile(String filename, String file_to_extract, String path_to_extract)
         {
             int pNumberPart = 0;
-            int LastError=0;
+            int pNumberFat32=0;
             int maxpart = 32;
             int i;
             int numpart;
             Wimadll.PARTDESCArray vp = new Wimadll.PARTDESCArray();
 
-            numpart = Wimadll.MakePartitionList(filename, "", ref pNumberPart , ref LastError, maxpart, ref vp);
+            numpart = Wimadll.MakePartitionList(filename, "", ref pNumberPart , ref pNumberFat32, maxpart, ref vp);
             Console.Write("number of partition = ");   
-            Console.Write((int)numpart);
+            Console.Write(numpart);
             Console.WriteLine("");   
 
             for (i = 0; i < numpart; i++)
             {
-                processpartition(filename, (Wimadll.PARTDESC) vp.partItem[i], i, file_to_extract, path_to_extract);
+                processpartition(filename, vp.partItem[i], i, file_to_extract, path_to_extract);
             }
 
 
