@@ -100,9 +100,8 @@ ErrorFound:
     End Function
 
     Private Sub btnWriteImage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWriteImage.Click
-        Dim res As Boolean
-        Dim retBool As Boolean, fTooBig As Boolean, dwSize As Integer
-        Dim strDir As String, retInjected As Boolean
+        Dim fTooBig As Boolean, dwSize As Integer
+        Dim strDir As String
         Dim hima As IntPtr, retWritten As Boolean ' handle to the Image 
 
         btnReadImage.Enabled = False
@@ -113,7 +112,7 @@ ErrorFound:
 
         strDir = ""
         hima = CreateMemFatHima()
-        res = MakeEmptyImage(hima, FLOPPY_DMF2048K)
+        MakeEmptyImage(hima, FLOPPY_DMF2048K)
         SetLabel(hima, "BasicSdk")
         If (txtFilename.Text = "") Then
             txtInformation.Text = " Please select file"
@@ -124,10 +123,10 @@ ErrorFound:
         End If
         Dim strFullName As String
         strFullName = txtFilename.Text
-        retInjected = InjectFile(hima, strFullName, dwSize, fTooBig, "Injected.xml")
+        InjectFile(hima, strFullName, dwSize, fTooBig, "Injected.xml")
         retWritten = WriteImaFile(hima, IntPtr.Zero, "D:\HowlerScoring.vfd", False, False, 5, 0, "Howler.ima")
 
-        retBool = GetCurDir(hima, strDir, 1000)
+        GetCurDir(hima, strDir, 1000)
 
         If (retWritten = True) Then
 
